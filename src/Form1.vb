@@ -41,6 +41,8 @@ Public Class Form1
                 SerialPort1.Open()
             Catch ex As Exception
                 MsgBox(ex.ToString, MsgBoxStyle.Critical, "Error while opening COM Port")
+                Me.Close()
+                Exit Sub
             End Try
             ' The action must match "TurnOn" or "TurnOff" exactly. Any other text sends nothing,
             ' but the port is still closed and the form quits.
@@ -59,6 +61,7 @@ Public Class Form1
             SerialPort1.Open()
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Critical, "Error while opening COM Port")
+            Exit Sub
         End Try
         SerialPort1.Write(Convert.ToChar(OnCode))
         SerialPort1.Close()
@@ -69,6 +72,7 @@ Public Class Form1
             SerialPort1.Open()
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Critical, "Error while opening COM Port")
+            Exit Sub
         End Try
         SerialPort1.Write(Convert.ToChar(OffCode))
         SerialPort1.Close()

@@ -50,9 +50,23 @@ Public Class RelayJobsTests
     End Sub
 
     <Fact>
-    Public Sub PortThatCannotBeOpenedBringsUpTheErrorBox()
-        StartProgram(Path.Combine(Folder, "missing") & " TurnOn")
-        Assert.NotEqual("", Xdotool("search --sync --name ""Error while opening COM Port"""))
+    Public Sub PortThatCannotBeOpenedBringsUpTheErrorBoxThenQuitsWithoutWriting()
+        Dim program = StartProgram(Path.Combine(Folder, "missing") & " TurnOn")
+        Dim box = Xdotool("search --sync --name ""Error while opening COM Port""")
+        Assert.NotEqual("", box)
+        Xdotool("windowfocus --sync " & box & " key Return")
+        Assert.True(program.WaitForExit(30000), "the program did not quit")
+        Assert.Equal("", program.StandardOutput.ReadToEnd())
+    End Sub
+
+    <Fact>
+    Public Sub WindowStaysAfterTheErrorBoxOfAButton()
+        StartProgram(Path.Combine(Folder, "missing"))
+        Dim window = Xdotool("search --sync --name ""Remote Relay Control""").Split(ControlChars.Lf)(0)
+        Xdotool("windowfocus --sync " & window & " key space")
+        Xdotool("windowfocus --sync " & Xdotool("search --sync --name ""Error while opening COM Port""") & " key Return")
+        Thread.Sleep(2000)
+        Assert.Contains(window, Xdotool("search --name ""Remote Relay Control"""))
     End Sub
 
     Private Function StartProgram(arguments As String) As Process
